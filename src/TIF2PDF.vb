@@ -1,0 +1,68 @@
+Imports iTextSharp.text
+Imports iTextSharp.text.pdf
+Imports System.IO
+Imports System.Drawing
+Imports System.Drawing.Imaging
+Imports Microsoft.VisualBasic.FileIO
+
+Module TIF2PDF
+
+    ''' <summary>
+    ''' Writes every TIFF frame as one A4 page of a PDF next to the file, deletes the TIFF and
+    ''' returns the PDF path. The path is returned even after a logged failure.
+    ''' </summary>
+    Public Function convertTIF2PDF(ByVal TIFfile As String)
+        Dim directory_fullpath As String = Path.GetDirectoryName(TIFfile)
+        Dim filename As String = Path.GetFileNameWithoutExtension(TIFfile)
+        Dim counter As Integer = 0
+        Try
+            WriteToLogFile("Before converting TIF to PDF check if file exists")
+
+            ' Finds a free name. If scan.pdf exists it tries scan_1.pdf, then scan_2.pdf, and so
+            ' on.
+            While My.Computer.FileSystem.FileExists(directory_fullpath & "\" & filename & ".pdf")
+                counter += 1
+                filename = Path.GetFileNameWithoutExtension(TIFfile) & "_" & CStr(counter)
+            End While
+
+            If counter > 0 Then
+                ' The TIFF gets the same suffix, so scan.tif becomes scan_2.tif next to
+                ' scan_2.pdf. RenameFile takes a name only, not a path.
+                My.Computer.FileSystem.RenameFile(Path.GetFullPath(TIFfile), Path.GetFileNameWithoutExtension(TIFfile) & "_" & CStr(counter) & ".tif")
+                TIFfile = directory_fullpath & "\" & Path.GetFileNameWithoutExtension(TIFfile) & "_" & CStr(counter) & ".tif"
+            End If
+            Dim doc As New iTextSharp.text.Document(PageSize.A4, 0, 0, 0, 0)
+            Dim writer As PdfWriter = PdfWriter.GetInstance(doc, New FileStream(directory_fullpath & "\" & filename & ".pdf", FileMode.Create))
+            Dim tiff As Bitmap = New Bitmap(TIFfile)
+            Dim n As Integer = tiff.GetFrameCount(FrameDimension.Page)
+
+            doc.Open()
+            Dim cb = writer.DirectContent
+
+            For i = 0 To n - 1
+                tiff.SelectActiveFrame(FrameDimension.Page, i)
+                Dim img As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(tiff, ImageFormat.Tiff)
+                img.SetAbsolutePosition(0, 0)
+                ''If TIFF-sizes differ from PDF-size
+                img.ScaleAbsoluteHeight(doc.PageSize.Height)
+                ' Width and height are scaled separately, so the aspect ratio is not kept.
+                img.ScaleAbsoluteWidth(doc.PageSize.Width)
+
+                cb.AddImage(img)
+                doc.NewPage()
+            Next
+
+            doc.Close()
+            ' Close Stream.
+            tiff.Dispose()
+        Catch ex As Exception
+            WriteToLogFile("ERROR: Could not create PDF from TIF")
+        Finally
+            ' Runs on success and on failure, so the TIFF is always removed.
+            File.Delete(TIFfile)
+        End Try
+        convertTIF2PDF = directory_fullpath & "\" & filename & ".pdf"
+
+    End Function
+
+End Module
