@@ -218,19 +218,20 @@ Public Class Graph
                         Else
                             FileDestination = eMailAttachmentPath & "TMP\" & UniqueGUID.myGUID() & RemoveUnwantedChar(attachment.Name)
                             My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
+                            ' DirectCast throws for any attachment that is not a FileAttachment.
+                            IO.File.WriteAllBytes(FileDestination, (DirectCast(attachment, FileAttachment)).ContentBytes)
 
                             ' This check is case-sensitive, so only an uppercase ".TIF" in the
-                            ' name is converted.
+                            ' name is converted, once the file is saved.
                             If FileDestination.Contains(UCase(".TIF")) Then
                                 WriteToLogFile("Try to convert TIF to PDF")
-                                FileDestination = TIF2PDF.ConvertTIF(FileDestination)
+                                FileDestination = TIF2PDF.convertTIF2PDF(FileDestination)
                             End If
                             ListOfFiles.Add(FileDestination)
                         End If
                         SuccessMail = "1" 'At least one file download & move succeed so make sure a row will be written
                         WriteToLogFile("Save correct attachment file to " & FileDestination)
-                        ' DirectCast throws for any attachment that is not a FileAttachment.
-                        IO.File.WriteAllBytes(FileDestination, (DirectCast(attachment, FileAttachment)).ContentBytes)
+                        If DownloadOption = "Attachments only" Then IO.File.WriteAllBytes(FileDestination, (DirectCast(attachment, FileAttachment)).ContentBytes)
                         CreateMailIndexFile(FileDestination)
                         WriteToLogFile("Add files to list of OK attachments")
                         AllAttachments.Items.Add(New AttachmentItem(attachment.Name, AttachmentFileStatusOK))

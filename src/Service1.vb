@@ -444,15 +444,16 @@ noTMPdownload:
                                     Else
                                         My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
                                         sFilename = eMailAttachmentPath & "TMP\" & UniqueGUID.myGUID & attachment.SafeFileName
+                                        attachment.Save(sFilename)
                                         If sFilename.Contains(UCase(".TIF")) Then
                                             WriteToLogFile("Try to convert TIF to PDF")
-                                            sFilename = TIF2PDF.n(sFilename)
+                                            sFilename = TIF2PDF.convertTIF2PDF(sFilename)
                                         End If
                                         EmailAttachmentList.Add(sFilename)
                                     End If
                                     SuccessMail = "1"
                                     WriteToLogFile("Save correct attachment file to " & sFilename)
-                                    attachment.Save(sFilename)
+                                    If DownloadOption = "Attachments only" Then attachment.Save(sFilename)
                                     CreateMailIndexFile(sFilename)
                                     AttachmentList.Items.Add(New AttachmentItem(attachment.FileName, AttachmentFileStatusOK))
                                 Else

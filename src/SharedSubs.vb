@@ -127,7 +127,7 @@ Module SharedSubs
 
                     ' A True result means the address is on the do-not-reply list, and no reply is
                     ' sent.
-                    ListSuccessIsEmpty = ReplyList.CheckReplyList(OutgoingSMTPtoAddress, "success")
+                    ListSuccessIsEmpty = ReplyList.CheckReplyList(OutgoingSMTPtoAddress, "Success")
 
                     If ListSuccessIsEmpty = True Then
                         WriteToLogFile("email exists in the Do not Reply list, Success mail is not sent.")

@@ -41,7 +41,9 @@ Module TIF2PDF
 
             For i = 0 To n - 1
                 tiff.SelectActiveFrame(FrameDimension.Page, i)
-                Dim img As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(tiff, ImageFormat.Tiff)
+                Dim frame As New MemoryStream
+                tiff.Save(frame, ImageFormat.Png)
+                Dim img As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(frame.ToArray())
                 img.SetAbsolutePosition(0, 0)
                 ''If TIFF-sizes differ from PDF-size
                 img.ScaleAbsoluteHeight(doc.PageSize.Height)
