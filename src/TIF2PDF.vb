@@ -33,7 +33,7 @@ Module TIF2PDF
             End If
             Dim doc As New iTextSharp.text.Document(PageSize.A4, 0, 0, 0, 0)
             Dim writer As PdfWriter = PdfWriter.GetInstance(doc, New FileStream(directory_fullpath & "\" & filename & ".pdf", FileMode.Create))
-            Dim tiff As Bitmap = New Bitmap(TIFfile)
+            Dim tiff As Bitmap = New Bitmap(New MemoryStream(File.ReadAllBytes(TIFfile)))
             Dim n As Integer = tiff.GetFrameCount(FrameDimension.Page)
 
             doc.Open()

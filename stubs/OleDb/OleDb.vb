@@ -1,7 +1,8 @@
 ' Stand-in for the Jet OLE DB provider, which Mono does not have. Compiled into the service when it is
 ' not built on Windows. It holds only what the service calls and hands on to Mono.Data.Sqlite, so the
 ' Data Source of the connection string (Batch.mdb) is an SQLite file made from src/Batch.sql.
-' The Jet database password of the connection string is not used: SQLite files have none.
+' The Jet database password of the connection string is not used: SQLite files have none. Jet compares
+' Yes/No columns with 'True' and 'False'; here those literals become 1 and 0.
 Imports Mono.Data.Sqlite
 
 Namespace Global.System.Data.OleDb
@@ -39,6 +40,8 @@ Namespace Global.System.Data.OleDb
         Public ReadOnly SelectCommand As SqliteCommand
 
         Public Sub New(ByVal selectCommandText As String, ByVal selectConnection As OleDbConnection)
+            selectCommandText = Text.RegularExpressions.Regex.Replace(selectCommandText, "=\s*'True'", "= 1")
+            selectCommandText = Text.RegularExpressions.Regex.Replace(selectCommandText, "=\s*'False'", "= 0")
             SelectCommand = New SqliteCommand(selectCommandText, selectConnection.Connection)
         End Sub
 
