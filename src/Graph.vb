@@ -123,7 +123,6 @@ Public Class Graph
                 ReadyForNextRow = "1" ' Make it possible to read a second mailbox and import to a different table
                 Exit Sub
             End If
-            Dim ListOfFiles As New ArrayList
 
             WriteToLogFile("Get all email from " & SharedMailboxEmail)
 
@@ -131,6 +130,7 @@ Public Class Graph
             ' run.
             Dim mailFolderMessagesCollectionPage As IMailFolderMessagesCollectionPage = GraphServiceClient.Users(SharedMailboxEmail).MailFolders(FolderID).Messages.Request().GetAsync().Result
             For Each message As Message In mailFolderMessagesCollectionPage
+                Dim ListOfFiles As New ArrayList
                 ' "Unseen" skips read mail and "Seen" skips unread mail. Any other filter value
                 ' lets every mail through. A skipped mail still jumps to NextMail, so it is marked
                 ' read, moved or deleted, and can get an auto-reply.
@@ -196,6 +196,18 @@ Public Class Graph
                     Catch ex As Exception
                         WriteToLogFile("ERROR:" & ex.Message)
                     End Try
+                End If
+
+                ' The mail body becomes TMP\<MailUID>_BODY.pdf for the DownloadOptions that merge it
+                MailUID = message.Id
+                If Not DownloadOption = "Attachments only" Then
+                    TMPUIDfolder = Left(Guid.NewGuid.ToString, 10)
+                    My.Computer.FileSystem.CreateDirectory(WorkingFolder & "\TMP\" & TMPUIDfolder)
+                    Dim bodyStream = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(message.Id).Content.Request().GetAsync()
+                    Using fileStream = New FileStream(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", FileMode.Create)
+                        bodyStream.CopyTo(fileStream)
+                    End Using
+                    EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
                 End If
 
                 Dim attachmentsPage As IMessageAttachmentsCollectionPage = GraphServiceClient.Users(SharedMailboxEmail).Messages(message.Id).Attachments.Request().GetAsync().Result

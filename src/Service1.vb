@@ -122,7 +122,6 @@ Public Class Service1
     End Sub
 
     Sub POP3download()
-        Dim EmailAttachmentList As New ArrayList
         If LoggingForemail = "1" Then
             Log.Enabled = True
             Trace.Listeners.Add(New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-POP3TraceLog.log"))
@@ -146,6 +145,7 @@ Public Class Service1
                 WriteToLogFile("Try downloading all emails")
                 For Each uid As String In uidl
                     MailUID = uid
+                    Dim EmailAttachmentList As New ArrayList
                     Dim builder As New MailBuilder
                     Dim eml() As Byte = pop3.GetMessageByUID(uid)
                     Dim email As IMail = builder.CreateFromEml(eml)
@@ -300,7 +300,6 @@ noTMPdownload:
     End Sub
 
     Sub iMAPdownload()
-        Dim EmailAttachmentList As New ArrayList
         If LoggingForemail = "1" Then
             Log.Enabled = True
             Trace.Listeners.Add(New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-iMAPTraceLog.log"))
@@ -356,6 +355,7 @@ noTMPdownload:
                 For Each uid As Int64 In uids
                     WriteToLogFile("Get every mail")
                     MailUID = uid
+                    Dim EmailAttachmentList As New ArrayList
                     Dim eml() As Byte = imap.GetMessageByUID(uid)
                     Dim builder As New MailBuilder
                     Dim email As IMail = builder.CreateFromEml(eml)
