@@ -15,9 +15,11 @@ Public Class ServiceTests
     <Fact>
     Public Sub StartSetsTheTimerAndStopIsLogged()
         eMailSyncTime = 1234
-        Dim service As New Service1()
+        Dim service = NewService()
         Invoke(service, "OnStart", New Object() {New String() {}})
         Invoke(service, "OnStop")
+        Assert.True(service.Timer1.Enabled)
+        service.Timer1.Enabled = False
         Assert.Equal(1234, service.Timer1.Interval)
         Assert.Contains("email service is started", Log())
         Assert.Contains("Timer is enabled and set to 1234", Log())
@@ -32,7 +34,7 @@ Public Class ServiceTests
         ImportBetweenEmail = between
         ImportBetweenStartEmail = Now.AddHours(startHours)
         ImportBetweenEndEmail = Now.AddHours(endHours)
-        Invoke(New Service1(), "Timer1_Elapsed", Nothing, Nothing)
+        Invoke(NewService(), "Timer1_Elapsed", Nothing, Nothing)
         Assert.Equal(downloads, Log().Contains("Try open batch.mdb"))
         Assert.Equal(Not downloads, Log().Contains("do NOT import"))
     End Sub

@@ -66,8 +66,15 @@ Public Module TestSetup
 
     ''' <summary>Runs one timer tick's download of every profile, as the service does.</summary>
     Public Sub Run()
-        Call New Service1().StartDownload()
+        NewService().StartDownload()
     End Sub
+
+    ' A service whose timer does not tick into later tests
+    Public Function NewService() As Service1
+        Dim service As New Service1()
+        service.Timer1.Enabled = False
+        Return service
+    End Function
 
     Public Function Log() As String
         Dim file = Path.Combine(Folder, "Logs", Now.Year & "-" & Now.Month & "-" & Now.Day & "-email.log")
