@@ -18,7 +18,7 @@ rm -rf "$RUN" && mkdir -p "$RUN/mail" "$RUN/graph"
 cd "$RUN"
 
 # Certificates
-openssl req -x509 -newkey rsa:2048 -nodes -days 30 -subj "/CN=eMailService test CA" -keyout ca.key -out ca.pem 2>/dev/null
+openssl req -x509 -newkey rsa:2048 -nodes -days 30 -subj "/CN=eMailService test CA $(date +%s%N)" -keyout ca.key -out ca.pem 2>/dev/null
 openssl req -newkey rsa:2048 -nodes -subj "/CN=localhost" -keyout server.key -out server.csr 2>/dev/null
 printf 'subjectAltName=DNS:localhost,DNS:graph.microsoft.com,DNS:login.microsoftonline.com,IP:127.0.0.1\n' > san.ext
 openssl x509 -req -in server.csr -CA ca.pem -CAkey ca.key -CAcreateserial -days 30 -extfile san.ext -out server.pem 2>/dev/null
