@@ -79,6 +79,22 @@ Namespace Microsoft.Graph
         End Function
     End Class
 
+    ''' <summary>A URL whose request answers a T, with the body a POST sends.</summary>
+    Public Class RequestBuilder(Of T)
+        Inherits RequestBuilder
+
+        Private ReadOnly body As Object
+
+        Friend Sub New(ByVal client As GraphServiceClient, ByVal url As String, Optional ByVal body As Object = Nothing)
+            MyBase.New(client, url)
+            Me.body = body
+        End Sub
+
+        Public Function Request() As GraphRequest(Of T)
+            Return New GraphRequest(Of T)(Client, Url, body)
+        End Function
+    End Class
+
     Public Class UsersRequestBuilder
         Inherits RequestBuilder
 
@@ -93,6 +109,7 @@ Namespace Microsoft.Graph
         End Property
     End Class
 
+    ''' <summary>A user, or a mail folder of it: both have Messages.</summary>
     Public Class UserRequestBuilder
         Inherits RequestBuilder
 
@@ -114,7 +131,7 @@ Namespace Microsoft.Graph
     End Class
 
     Public Class MailFoldersRequestBuilder
-        Inherits RequestBuilder
+        Inherits RequestBuilder(Of IUserMailFoldersCollectionPage)
 
         Friend Sub New(ByVal client As GraphServiceClient, ByVal url As String)
             MyBase.New(client, url)
@@ -125,14 +142,10 @@ Namespace Microsoft.Graph
                 Return New UserRequestBuilder(Client, Child(id))
             End Get
         End Property
-
-        Public Function Request() As GraphRequest(Of IUserMailFoldersCollectionPage)
-            Return New GraphRequest(Of IUserMailFoldersCollectionPage)(Client, Url)
-        End Function
     End Class
 
     Public Class MessagesRequestBuilder
-        Inherits RequestBuilder
+        Inherits RequestBuilder(Of IMailFolderMessagesCollectionPage)
 
         Friend Sub New(ByVal client As GraphServiceClient, ByVal url As String)
             MyBase.New(client, url)
@@ -143,76 +156,29 @@ Namespace Microsoft.Graph
                 Return New MessageRequestBuilder(Client, Child(id))
             End Get
         End Property
-
-        Public Function Request() As GraphRequest(Of IMailFolderMessagesCollectionPage)
-            Return New GraphRequest(Of IMailFolderMessagesCollectionPage)(Client, Url)
-        End Function
     End Class
 
     Public Class MessageRequestBuilder
-        Inherits RequestBuilder
+        Inherits RequestBuilder(Of Message)
 
         Friend Sub New(ByVal client As GraphServiceClient, ByVal url As String)
             MyBase.New(client, url)
         End Sub
 
-        Public ReadOnly Property Content As ContentRequestBuilder
+        Public ReadOnly Property Content As RequestBuilder(Of Stream)
             Get
-                Return New ContentRequestBuilder(Client, Url & "/$value")
+                Return New RequestBuilder(Of Stream)(Client, Url & "/$value")
             End Get
         End Property
 
-        Public ReadOnly Property Attachments As AttachmentsRequestBuilder
+        Public ReadOnly Property Attachments As RequestBuilder(Of IMessageAttachmentsCollectionPage)
             Get
-                Return New AttachmentsRequestBuilder(Client, Url & "/attachments")
+                Return New RequestBuilder(Of IMessageAttachmentsCollectionPage)(Client, Url & "/attachments")
             End Get
         End Property
 
-        Public Function Move(ByVal destinationId As String) As MoveRequestBuilder
-            Return New MoveRequestBuilder(Client, Url & "/move", destinationId)
-        End Function
-
-        Public Function Request() As GraphRequest(Of Message)
-            Return New GraphRequest(Of Message)(Client, Url)
-        End Function
-    End Class
-
-    Public Class ContentRequestBuilder
-        Inherits RequestBuilder
-
-        Friend Sub New(ByVal client As GraphServiceClient, ByVal url As String)
-            MyBase.New(client, url)
-        End Sub
-
-        Public Function Request() As GraphRequest(Of Stream)
-            Return New GraphRequest(Of Stream)(Client, Url)
-        End Function
-    End Class
-
-    Public Class AttachmentsRequestBuilder
-        Inherits RequestBuilder
-
-        Friend Sub New(ByVal client As GraphServiceClient, ByVal url As String)
-            MyBase.New(client, url)
-        End Sub
-
-        Public Function Request() As GraphRequest(Of IMessageAttachmentsCollectionPage)
-            Return New GraphRequest(Of IMessageAttachmentsCollectionPage)(Client, Url)
-        End Function
-    End Class
-
-    Public Class MoveRequestBuilder
-        Inherits RequestBuilder
-
-        Private ReadOnly destinationId As String
-
-        Friend Sub New(ByVal client As GraphServiceClient, ByVal url As String, ByVal destinationId As String)
-            MyBase.New(client, url)
-            Me.destinationId = destinationId
-        End Sub
-
-        Public Function Request() As GraphRequest(Of Message)
-            Return New GraphRequest(Of Message)(Client, Url, New With {.DestinationId = destinationId})
+        Public Function Move(ByVal destinationId As String) As RequestBuilder(Of Message)
+            Return New RequestBuilder(Of Message)(Client, Url & "/move", New With {.DestinationId = destinationId})
         End Function
     End Class
 
