@@ -53,15 +53,15 @@ Namespace Limilabs.Client
     ''' Connection and login shared by Pop3, Imap and Smtp. A certificate is taken when it has no
     ''' errors, or, when a ServerCertificateValidate handler is added, when the handler sets IsValid.
     ''' </summary>
-    Public MustInherit Class ClientBase
+    Public MustInherit Class ClientBase(Of TClient As MailService)
         Implements IDisposable
 
-        Protected ReadOnly Client As MailService
+        Protected ReadOnly Client As TClient
         Private host As String
         Private port As Integer
         Public Event ServerCertificateValidate As EventHandler(Of ServerCertificateValidateEventArgs)
 
-        Protected Sub New(ByVal client As MailService)
+        Protected Sub New(ByVal client As TClient)
             Me.Client = client
             client.ServerCertificateValidationCallback = AddressOf Validate
         End Sub
@@ -114,7 +114,7 @@ End Namespace
 Namespace Limilabs.Client.POP3
 
     Public Class Pop3
-        Inherits ClientBase
+        Inherits ClientBase(Of MailKit.Net.Pop3.Pop3Client)
 
         Private uids As IList(Of String) = New List(Of String)
 
@@ -122,27 +122,21 @@ Namespace Limilabs.Client.POP3
             MyBase.New(New MailKit.Net.Pop3.Pop3Client(Log.Logger()))
         End Sub
 
-        Private ReadOnly Property Pop As MailKit.Net.Pop3.Pop3Client
-            Get
-                Return Client
-            End Get
-        End Property
-
         Public Function GetAll() As List(Of String)
-            uids = Pop.GetMessageUids()
+            uids = Client.GetMessageUids()
             Return uids.ToList()
         End Function
 
         Public Function GetMessageByUID(ByVal uid As String) As Byte()
             Using ms As New MemoryStream
-                Pop.GetStream(uids.IndexOf(uid)).CopyTo(ms)
+                Client.GetStream(uids.IndexOf(uid)).CopyTo(ms)
                 Return ms.ToArray()
             End Using
         End Function
 
         ''' <summary>Marks the message; the server deletes it when Close ends the session.</summary>
         Public Sub DeleteMessageByUID(ByVal uid As String)
-            Pop.DeleteMessage(uids.IndexOf(uid))
+            Client.DeleteMessage(uids.IndexOf(uid))
         End Sub
     End Class
 
@@ -164,7 +158,7 @@ Namespace Limilabs.Client.IMAP
     End Class
 
     Public Class Imap
-        Inherits ClientBase
+        Inherits ClientBase(Of MailKit.Net.Imap.ImapClient)
 
         Private folder As IMailFolder
 
@@ -172,19 +166,13 @@ Namespace Limilabs.Client.IMAP
             MyBase.New(New MailKit.Net.Imap.ImapClient(Log.Logger()))
         End Sub
 
-        Private ReadOnly Property Store As MailKit.Net.Imap.ImapClient
-            Get
-                Return Client
-            End Get
-        End Property
-
         Public Sub SelectInbox()
-            folder = Store.Inbox
+            folder = Client.Inbox
             folder.Open(FolderAccess.ReadWrite)
         End Sub
 
         Public Sub [Select](ByVal folderName As String)
-            folder = Store.GetFolder(folderName)
+            folder = Client.GetFolder(folderName)
             folder.Open(FolderAccess.ReadWrite)
         End Sub
 
@@ -204,7 +192,7 @@ Namespace Limilabs.Client.IMAP
         End Sub
 
         Public Sub MoveByUID(ByVal uid As Long, ByVal folderName As String)
-            folder.MoveTo(New UniqueId(CUInt(uid)), Store.GetFolder(folderName))
+            folder.MoveTo(New UniqueId(CUInt(uid)), Client.GetFolder(folderName))
         End Sub
 
         Public Sub DeleteMessageByUID(ByVal uid As Long)
@@ -218,14 +206,14 @@ End Namespace
 Namespace Limilabs.Client.SMTP
 
     Public Class Smtp
-        Inherits ClientBase
+        Inherits ClientBase(Of MailKit.Net.Smtp.SmtpClient)
 
         Public Sub New()
             MyBase.New(New MailKit.Net.Smtp.SmtpClient(Log.Logger()))
         End Sub
 
         Public Sub SendMessage(ByVal email As IMail)
-            CType(Client, MailKit.Net.Smtp.SmtpClient).Send(email.Message)
+            Client.Send(email.Message)
         End Sub
     End Class
 
