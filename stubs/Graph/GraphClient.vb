@@ -235,7 +235,6 @@ Namespace Microsoft.Graph
 
     Public Class EmailAddress
         Public Property Address As String
-        Public Property Name As String
     End Class
 
     Public Class Recipient
@@ -258,7 +257,6 @@ Namespace Microsoft.Graph
 
     <JsonConverter(GetType(AttachmentConverter))>
     Public Class Attachment
-        Public Property Id As String
         Public Property Name As String
     End Class
 

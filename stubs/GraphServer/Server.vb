@@ -89,18 +89,14 @@ Module Server
         stream.Write(bytes, 0, bytes.Length)
     End Sub
 
-    ' MSAL's instance discovery, the tenant's metadata and the client-credentials token call
+    ' MSAL's instance discovery and the client-credentials token call
     Private Function SignIn(ByVal method As String, ByVal url As Uri, ByVal body As String, ByRef status As Integer) As JObject
-        Dim segments() As String = url.AbsolutePath.Trim("/"c).Split("/"c)
         If url.AbsolutePath.EndsWith("/discovery/instance") Then
             Dim tenant As String = New Uri(Web.HttpUtility.ParseQueryString(url.Query)("authorization_endpoint")).Segments(1).Trim("/"c)
             Return New JObject From {
                 {"tenant_discovery_endpoint", "https://login.microsoftonline.com/" & tenant & "/v2.0/.well-known/openid-configuration"},
                 {"metadata", New JArray From {New JObject From {{"preferred_network", "login.microsoftonline.com"}, {"preferred_cache", "login.windows.net"},
                     {"aliases", New JArray From {"login.microsoftonline.com", "login.windows.net"}}}}}}
-        ElseIf url.AbsolutePath.EndsWith("/openid-configuration") Then
-            Dim authority As String = "https://login.microsoftonline.com/" & segments(0)
-            Return New JObject From {{"issuer", authority & "/v2.0"}, {"token_endpoint", authority & "/oauth2/v2.0/token"}, {"authorization_endpoint", authority & "/oauth2/v2.0/authorize"}}
         End If
         Dim form = Web.HttpUtility.ParseQueryString(body)
         If method <> "POST" OrElse form("grant_type") <> "client_credentials" OrElse form("client_id") <> clientId OrElse form("client_secret") <> clientSecret Then
@@ -127,8 +123,8 @@ Module Server
         Dim action As String = If(segments.Length > 4, segments(4).ToLower(), "")
         If action = "$value" Then Return System.IO.File.ReadAllBytes(file)
         If action = "attachments" Then
-            Return Page(MimeMessage.Load(file).Attachments.OfType(Of MimePart).Select(Function(p, i) New JObject From {
-                {"@odata.type", "#microsoft.graph.fileAttachment"}, {"id", i.ToString()}, {"name", p.FileName}, {"contentBytes", Decode(p)}}))
+            Return Page(MimeMessage.Load(file).Attachments.OfType(Of MimePart).Select(Function(p) New JObject From {
+                {"@odata.type", "#microsoft.graph.fileAttachment"}, {"name", p.FileName}, {"contentBytes", Decode(p)}}))
         End If
         Dim read As String = System.IO.Path.ChangeExtension(file, ".read")
         If action = "move" Then
