@@ -10,9 +10,11 @@
 set -e
 here=$(cd "$(dirname "$0")" && pwd)
 RUN=${STUB_RUN:-/tmp/emailservice-stubs}
-pkill -f "dovecot -c $RUN" || true
-pkill -f "master -d -c $RUN" || true
-pkill -f "GraphServer.exe" || true
+# Stop what the previous run started: its dovecot, and the postfix master and stand-in whose pids it kept
+[ -f "$RUN/dovecot.conf" ] && { dovecot -c "$RUN/dovecot.conf" stop >/dev/null 2>&1 || true; }
+for f in "$RUN"/*.pid; do
+  [ -f "$f" ] && grep -qaF "$RUN" "/proc/$(cat "$f")/cmdline" 2>/dev/null && kill "$(cat "$f")" || true
+done
 sleep 1
 rm -rf "$RUN" && mkdir -p "$RUN/mail" "$RUN/graph"
 cd "$RUN"
@@ -43,11 +45,13 @@ sed "s|@RUN@|$RUN|g" "$here/postfix-main.cf" > postfix/main.cf
 cp "$here/postfix-master.cf" postfix/master.cf
 postfix -c "$RUN/postfix" check >/dev/null 2>&1 || true
 nohup setsid /usr/lib/postfix/sbin/master -d -c "$RUN/postfix" </dev/null >postfix.log 2>&1 &
+echo $! > postfix.pid
 
 # Graph and sign-in stand-in
 grep -q "graph.microsoft.com" /etc/hosts || echo "127.0.0.1 login.microsoftonline.com graph.microsoft.com" >> /etc/hosts
 dotnet build -nologo -v q "$here/GraphServer/GraphServer.vbproj" -o "$RUN/bin" >/dev/null
 nohup setsid mono "$RUN/bin/GraphServer.exe" "$RUN/server.pfx" "$RUN/graph" client-id graph-secret </dev/null > graph.log 2>&1 &
+echo $! > graph.pid
 for i in $(seq 50); do
   if (exec 3<>/dev/tcp/127.0.0.1/443) 2>/dev/null && (exec 3<>/dev/tcp/127.0.0.1/10025) 2>/dev/null && (exec 3<>/dev/tcp/127.0.0.1/10143) 2>/dev/null; then
     echo "servers are up in $RUN"; exit 0

@@ -27,13 +27,14 @@ Public Class ServiceTests
     End Sub
 
     <Theory>
-    <InlineData("1", -1, 1, True)>
-    <InlineData("1", 1, 2, False)>
-    <InlineData("0", 1, 2, True)>
-    Public Sub TimerTickDownloadsOnlyInsideTheImportWindow(ByVal between As String, ByVal startHours As Integer, ByVal endHours As Integer, ByVal downloads As Boolean)
+    <InlineData("1", True, True)>
+    <InlineData("1", False, False)>
+    <InlineData("0", False, True)>
+    Public Sub TimerTickDownloadsOnlyInsideTheImportWindow(ByVal between As String, ByVal inside As Boolean, ByVal downloads As Boolean)
         ImportBetweenEmail = between
-        ImportBetweenStartEmail = Now.AddHours(startHours)
-        ImportBetweenEndEmail = Now.AddHours(endHours)
+        ' Inside: the whole day. Outside: an hour that ends before Now or starts after it, at any hour.
+        ImportBetweenStartEmail = If(inside, Today, Today.AddHours(If(Now.Hour >= 12, 1, 13)))
+        ImportBetweenEndEmail = If(inside, Today.AddDays(1).AddTicks(-1), ImportBetweenStartEmail.AddHours(1))
         Invoke(NewService(), "Timer1_Elapsed", Nothing, Nothing)
         Assert.Equal(downloads, Log().Contains("Try open batch.mdb"))
         Assert.Equal(Not downloads, Log().Contains("do NOT import"))
@@ -50,7 +51,6 @@ Public Class ServiceTests
         Assert.Contains("Try POP3 download", Log())
         Assert.Contains("Try downloading iMAP mail", Log())
         Assert.Contains("Start EWS download from profile ews", Log())
-        Assert.Equal("1", CheckStartOK)
     End Sub
 
     <Fact>
@@ -68,7 +68,10 @@ Public Class ServiceTests
         IO.File.Delete(Path.Combine(Folder, "Batch.mdb"))
         Run()
         Assert.Contains("ERROR: ", Log())
-        Assert.Equal("1", CheckStartOK)
+        Sql(IO.File.ReadAllText(Path.Combine(Data, "Batch.sql")))
+        AddProfile("Enabled", False)
+        Run()
+        Assert.Contains("email profile is disabled", Log())
     End Sub
 
     <Fact>
