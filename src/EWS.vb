@@ -70,7 +70,7 @@ Public Class EWS
 
                 For Each attachment As FileAttachment In message.Attachments.OfType(Of FileAttachment)
                     attachment.Load()
-                    If eMailattachmentFile.Contains(UCase(attachment.Name.Substring(InStrRev(attachment.Name, "."), 3))) Then
+                    If attachment.Name.Length - InStrRev(attachment.Name, ".") >= 3 AndAlso eMailattachmentFile.Contains(UCase(attachment.Name.Substring(InStrRev(attachment.Name, "."), 3))) Then
                         WriteToLogFile("Try downloading file: " & attachment.Name)
                         Dim FileDestination As String
                         If DownloadOption = "Attachments only" Then

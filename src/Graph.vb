@@ -132,14 +132,13 @@ Public Class Graph
             For Each message As Message In mailFolderMessagesCollectionPage
                 Dim ListOfFiles As New ArrayList
                 ' "Unseen" skips read mail and "Seen" skips unread mail. Any other filter value
-                ' lets every mail through. A skipped mail still jumps to NextMail, so it is marked
-                ' read, moved or deleted, and can get an auto-reply.
+                ' lets every mail through. A skipped mail is left in the folder as it is.
                 If [eMailfilter] = "Unseen" Then
                     Dim isReadMail = message.IsRead
                     If Not isReadMail Then
                     Else
                         WriteToLogFile("Skip email, status is not: Unseen")
-                        GoTo NextMail
+                        Continue For
                     End If
 
                 ElseIf [eMailfilter] = "Seen" Then
@@ -147,7 +146,7 @@ Public Class Graph
                     If isSeenMail Then
                     Else
                         WriteToLogFile("Skip email, status is not: Seen")
-                        GoTo NextMail
+                        Continue For
                     End If
 
                 ElseIf [eMailfilter] = "Flagged" Then
@@ -188,9 +187,10 @@ Public Class Graph
                         ' followed by a GUID and .eml.
                         Dim Filename As String = String.Format(BackUpeMailPath & emailProfileName & "\" & Format(Date.Now(), "yyyyMMdd_") & UniqueGUID.myGUID() & ".eml")
 
-                        Dim contentStream = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(message.Id).Content.Request().GetAsync()
-                        Using fileStream = New FileStream(Filename, FileMode.Create)
-                            contentStream.CopyTo(fileStream)
+                        Using contentStream = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(message.Id).Content.Request().GetAsync()
+                            Using fileStream = New FileStream(Filename, FileMode.Create)
+                                contentStream.CopyTo(fileStream)
+                            End Using
                         End Using
                         WriteToLogFile("Backup email to disk")
                     Catch ex As Exception
@@ -203,9 +203,10 @@ Public Class Graph
                 If Not DownloadOption = "Attachments only" Then
                     TMPUIDfolder = Left(Guid.NewGuid.ToString, 10)
                     My.Computer.FileSystem.CreateDirectory(WorkingFolder & "\TMP\" & TMPUIDfolder)
-                    Dim bodyStream = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(message.Id).Content.Request().GetAsync()
-                    Using fileStream = New FileStream(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", FileMode.Create)
-                        bodyStream.CopyTo(fileStream)
+                    Using bodyStream = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(message.Id).Content.Request().GetAsync()
+                        Using fileStream = New FileStream(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", FileMode.Create)
+                            bodyStream.CopyTo(fileStream)
+                        End Using
                     End Using
                     EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
                 End If
@@ -218,9 +219,8 @@ Public Class Graph
 
                     ' InStrRev is 1-based, so used as a 0-based start it points just past the last
                     ' dot. For "scan.pdf" it gives 5, and Substring(5, 3) is "pdf". An extension
-                    ' shorter than 3 characters throws here, and the outer Catch ends the whole
-                    ' run.
-                    If eMailattachmentFile.Contains(UCase(attachment.Name.Substring(InStrRev(attachment.Name, "."), 3))) Then
+                    ' shorter than 3 characters is not a wanted file type.
+                    If attachment.Name.Length - InStrRev(attachment.Name, ".") >= 3 AndAlso eMailattachmentFile.Contains(UCase(attachment.Name.Substring(InStrRev(attachment.Name, "."), 3))) Then
                         WriteToLogFile("Try downloading file: " & attachment.Name)
                         Dim FileDestination As String
                         If DownloadOption = "Attachments only" Then

@@ -6,11 +6,12 @@ Public Class MergePDF
 
     ''' <summary>
     ''' Merges sourceFiles in array order into destinationFile, each output page taking the size of
-    ''' its source page. On any error it logs, closes the readers and moves the whole TMP folder to
-    ''' the error folder named by MailUID.
+    ''' its source page. On any error it logs, closes the output and the readers and moves the whole
+    ''' TMP folder to the error folder named by MailUID.
     ''' </summary>
     Public Shared Sub MergeFiles(destinationFile As String, sourceFiles() As String)
         Dim readers As List(Of PdfReader) = New List(Of PdfReader)()
+        Dim fs As FileStream = Nothing
         Try
             Dim i As Integer = 0
 
@@ -19,7 +20,7 @@ Public Class MergePDF
             readers.Add(New PdfReader(sourceFiles(i)))
             Dim pageCount As Integer = readers(i).NumberOfPages
 
-            Dim fs As FileStream = New FileStream(destinationFile, FileMode.Create)
+            fs = New FileStream(destinationFile, FileMode.Create)
             Dim document As Document = New Document(readers(i).GetPageSizeWithRotation(1))
             Dim writer As PdfWriter = PdfWriter.GetInstance(document, fs)
             document.Open()
@@ -68,6 +69,7 @@ Public Class MergePDF
             Next
         Catch ex As Exception
             WriteToLogFile(ex.Message)
+            If fs IsNot Nothing Then fs.Close()
             For fileCounter As Integer = 0 To readers.Count - 1
                 readers(fileCounter).Close()
             Next

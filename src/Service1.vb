@@ -53,9 +53,10 @@ Public Class Service1
             ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & WorkingFolder & "\Batch.mdb;"
             WriteToLogFile("Use none password protected Access Database")
         End If
+        Dim conn1 As OleDbConnection = Nothing
         Try
+            CheckStartOK = "0" 'a tick during this run does not start another
             WriteToLogFile("Try open batch.mdb")
-            Dim conn1 As OleDbConnection = Nothing
             Dim da1 As OleDbDataAdapter = Nothing
             conn1 = New OleDbConnection(ConnectionString)
             conn1.Open()
@@ -116,15 +117,18 @@ Public Class Service1
             Dim myLog As New EventLog(sLog, sMachine, sSource)
             myLog.WriteEntry(ex.Message, EventLogEntryType.Error, 8002)
             WriteToLogFile("ERROR: " & ex.Message)
+            If conn1 IsNot Nothing Then conn1.Close()
         End Try
         WriteToLogFile("Set CheckStartOK to 1")
         CheckStartOK = "1" 'everything is ok, start import again
     End Sub
 
     Sub POP3download()
+        Dim TraceListener As MyListener = Nothing
         If LoggingForemail = "1" Then
             Log.Enabled = True
-            Trace.Listeners.Add(New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-POP3TraceLog.log"))
+            TraceListener = New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-POP3TraceLog.log")
+            Trace.Listeners.Add(TraceListener)
             Trace.AutoFlush = True
         End If
         Try
@@ -220,9 +224,11 @@ Public Class Service1
                                     attachment.Save(WatchFolder & attachment.SafeFileName)
                                 Catch ex As Exception
                                     WriteToLogFile("ERROR: " & ex.Message)
+                                    WriteToLogFile("Keep mail on server, it could not be saved to the WatchFolder")
+                                    GoTo keepOnServer
                                 End Try
                             Else
-                                If eMailattachmentFile.Contains(UCase(attachment.FileName.Substring(InStrRev(attachment.FileName, ".", -1), 3))) Then
+                                If attachment.FileName.Length - InStrRev(attachment.FileName, ".", -1) >= 3 AndAlso eMailattachmentFile.Contains(UCase(attachment.FileName.Substring(InStrRev(attachment.FileName, ".", -1), 3))) Then
                                     WriteToLogFile("Try downloading file: " & attachment.FileName)
                                     Dim sFilename As String
                                     If DownloadOption = "Attachments only" Then
@@ -282,6 +288,7 @@ noTMPdownload:
                         WriteToLogFile("Do not send autoreply")
                     End If
 
+keepOnServer:
                     SuccessMail = "0"
                     WriteToLogFile("Reset successmail trigger and go to next mail")
                 Next uid
@@ -293,6 +300,7 @@ noTMPdownload:
             myLog.WriteEntry(ex.Message, EventLogEntryType.Error, 8003)
             WriteToLogFile("ERROR: " & ex.Message)
         End Try
+        If TraceListener IsNot Nothing Then Trace.Listeners.Remove(TraceListener) : TraceListener.Dispose()
         WriteToLogFile("Call delete old files")
 
         '======================================================== Delete all logging files created yesterday (Later the Service must run on a different location (C:\Program Files\AutoImportService)
@@ -300,9 +308,11 @@ noTMPdownload:
     End Sub
 
     Sub iMAPdownload()
+        Dim TraceListener As MyListener = Nothing
         If LoggingForemail = "1" Then
             Log.Enabled = True
-            Trace.Listeners.Add(New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-iMAPTraceLog.log"))
+            TraceListener = New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-iMAPTraceLog.log")
+            Trace.Listeners.Add(TraceListener)
             Trace.AutoFlush = True
         End If
         Try
@@ -433,10 +443,12 @@ noTMPdownload:
                                     attachment.Save(WatchFolder & attachment.SafeFileName)
                                 Catch ex As Exception
                                     WriteToLogFile("ERROR: " & ex.Message)
+                                    WriteToLogFile("Keep mail on server, it could not be saved to the WatchFolder")
+                                    GoTo keepOnServer
                                 End Try
                             Else
 
-                                If eMailattachmentFile.Contains(UCase(attachment.FileName.Substring(InStrRev(attachment.FileName, ".", -1), 3))) Then
+                                If attachment.FileName.Length - InStrRev(attachment.FileName, ".", -1) >= 3 AndAlso eMailattachmentFile.Contains(UCase(attachment.FileName.Substring(InStrRev(attachment.FileName, ".", -1), 3))) Then
                                     WriteToLogFile("Try downloading file: " & attachment.FileName)
                                     Dim sFilename As String
                                     If DownloadOption = "Attachments only" Then
@@ -507,6 +519,7 @@ noTMPdownload:
                         WriteToLogFile("Do not send an autoreply")
                     End If
 
+keepOnServer:
                     SuccessMail = "0"
                     AttacmentFileCount = 0
                     WriteToLogFile("Reset successmail value and goto next file")
@@ -540,6 +553,7 @@ noTMPdownload:
             myLog.WriteEntry(ex.Message, EventLogEntryType.Error, 8004)
             WriteToLogFile("ERROR: " & ex.Message)
         End Try
+        If TraceListener IsNot Nothing Then Trace.Listeners.Remove(TraceListener) : TraceListener.Dispose()
         WriteToLogFile("Call deleteOldFiles")
         '======================================================== Delete all logging files created yesterday (Later the Service must run on a different location (C:\Program Files\AutoImportService)
         DeleteOldFiles()
@@ -549,7 +563,7 @@ noTMPdownload:
     Private Sub ValidateCertificate(ByVal sender As Object, ByVal e As ServerCertificateValidateEventArgs)
         Dim s As String = e.Certificate.Subject
 
-        If (e.SslPolicyErrors And Not (SslPolicyErrors.RemoteCertificateChainErrors Or SslPolicyErrors.RemoteCertificateNameMismatch)) = 0 Then
+        If (e.SslPolicyErrors And Not SslPolicyErrors.RemoteCertificateChainErrors) = 0 Then
             e.IsValid = True
         Else
             e.IsValid = False

@@ -9,12 +9,14 @@ Module TIF2PDF
 
     ''' <summary>
     ''' Writes every TIFF frame as one A4 page of a PDF next to the file, deletes the TIFF and
-    ''' returns the PDF path. The path is returned even after a logged failure.
+    ''' returns the PDF path. After a logged failure the TIFF is kept and its path is returned.
     ''' </summary>
     Public Function convertTIF2PDF(ByVal TIFfile As String)
         Dim directory_fullpath As String = Path.GetDirectoryName(TIFfile)
         Dim filename As String = Path.GetFileNameWithoutExtension(TIFfile)
         Dim counter As Integer = 0
+        Dim output As FileStream = Nothing
+        Dim tiff As Bitmap = Nothing
         Try
             WriteToLogFile("Before converting TIF to PDF check if file exists")
 
@@ -32,8 +34,9 @@ Module TIF2PDF
                 TIFfile = directory_fullpath & "\" & Path.GetFileNameWithoutExtension(TIFfile) & "_" & CStr(counter) & ".tif"
             End If
             Dim doc As New iTextSharp.text.Document(PageSize.A4, 0, 0, 0, 0)
-            Dim writer As PdfWriter = PdfWriter.GetInstance(doc, New FileStream(directory_fullpath & "\" & filename & ".pdf", FileMode.Create))
-            Dim tiff As Bitmap = New Bitmap(New MemoryStream(File.ReadAllBytes(TIFfile)))
+            output = New FileStream(directory_fullpath & "\" & filename & ".pdf", FileMode.Create)
+            Dim writer As PdfWriter = PdfWriter.GetInstance(doc, output)
+            tiff = New Bitmap(New MemoryStream(File.ReadAllBytes(TIFfile)))
             Dim n As Integer = tiff.GetFrameCount(FrameDimension.Page)
 
             doc.Open()
@@ -57,11 +60,14 @@ Module TIF2PDF
             doc.Close()
             ' Close Stream.
             tiff.Dispose()
-        Catch ex As Exception
-            WriteToLogFile("ERROR: Could not create PDF from TIF")
-        Finally
-            ' Runs on success and on failure, so the TIFF is always removed.
+            ' Only a written PDF replaces the TIFF.
             File.Delete(TIFfile)
+        Catch ex As Exception
+            WriteToLogFile("ERROR: Could not create PDF from TIF: " & ex.Message)
+            Return TIFfile
+        Finally
+            If tiff IsNot Nothing Then tiff.Dispose()
+            If output IsNot Nothing Then output.Dispose()
         End Try
         convertTIF2PDF = directory_fullpath & "\" & filename & ".pdf"
 

@@ -45,8 +45,10 @@ Namespace Global.System.Data.OleDb
             SelectCommand = New SqliteCommand(selectCommandText, selectConnection.Connection)
         End Sub
 
+        ''' <summary>The command is done after it; SQLite lets go of the file on Close only once its statements are.</summary>
         Public Function Fill(ByVal dataSet As DataSet) As Integer
-            Return New SqliteDataAdapter(SelectCommand).Fill(dataSet)
+            Fill = New SqliteDataAdapter(SelectCommand).Fill(dataSet)
+            SelectCommand.Dispose()
         End Function
     End Class
 

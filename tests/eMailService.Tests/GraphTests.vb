@@ -36,27 +36,28 @@ Public Class GraphTests
         Microsoft.Win32.Registry.SetValue(Configuration, "BackUpeMailOnDisk", "1")
         Dim notes = Path.Combine(Folder, "notes.txt")
         System.IO.File.WriteAllText(notes, "x")
+        System.IO.File.WriteAllText(Folder & "/a.gz", "x")
         System.IO.File.Copy(Path.Combine(Data, "data", "scan.tif"), Folder & "/SCAN.TIF")
-        Put("m1", False, Mail("One", Pdf("a.pdf", iTextSharp.text.PageSize.LETTER), notes))
+        Put("m1", False, Mail("One", Pdf("a.pdf", iTextSharp.text.PageSize.LETTER), notes, Folder & "/a.gz"))
         Put("m2", False, Mail("Two", Folder & "/SCAN.TIF"))
         RunGraph("FileType", "PDF,TIF", "Filter", "All", "DelMove", True, "DownloadOption", "email and attachments in one file (email first page)")
         Dim outputs = Files("out").Select(Function(f) String.Join(",", Pages(Folder & "/out/" & f))).OrderBy(Function(p) p)
         Assert.Equal({"595x842,595x842,595x842", "595x842,612x792"}, outputs)
-        Assert.Single(Files("unknown/test"))
+        Assert.Equal(2, Files("unknown/test").Length)
         Assert.Equal(2, Files("backup/test").Length)
         Assert.Equal({"m1.eml", "m1.read", "m2.eml", "m2.read"}, Directory.GetFiles(Path.Combine(mailbox, "Archive")).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
     End Sub
 
     <Theory>
-    <InlineData("Unseen", "unread")>
-    <InlineData("Seen", "read")>
-    Public Sub FilterSkipsAndDeleteRemovesEveryMail(ByVal filter As String, ByVal taken As String)
+    <InlineData("Unseen", "unread", "r.eml,r.read")>
+    <InlineData("Seen", "read", "u.eml")>
+    Public Sub FilterLeavesTheSkippedMailAndDeleteRemovesTheTakenOne(ByVal filter As String, ByVal taken As String, ByVal left As String)
         Put("r", True, Mail("read", Pdf("r.pdf", iTextSharp.text.PageSize.A4)))
         Put("u", False, Mail("unread", Pdf("u.pdf", iTextSharp.text.PageSize.A4)))
         RunGraph("Filter", filter, "DelMove", False, "DownloadOption", "Attachments only")
         Assert.EndsWith(taken.Substring(0, 1) & ".pdf", Files("out").Single())
         Assert.Contains("Skip email, status is not: " & filter, Log())
-        Assert.Empty(Directory.GetFiles(mailbox, "*", SearchOption.AllDirectories))
+        Assert.Equal(left, String.Join(",", Directory.GetFiles(mailbox, "*", SearchOption.AllDirectories).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f)))
     End Sub
 
     <Fact>

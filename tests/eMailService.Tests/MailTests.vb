@@ -36,6 +36,7 @@ Public Class MailTests
         Assert.Equal(2, Files("backup/pop").Length)
         Assert.Empty(Subjects("alice@test.local", "INBOX"))
         Assert.Contains("RETR", System.IO.File.ReadAllText(Path.Combine(Folder, "Logs", Now.Year & "-" & Now.Month & "-" & Now.Day & "-POP3TraceLog.log")))
+        Assert.Empty(Trace.Listeners.OfType(Of MyListener))
     End Sub
 
     <Theory>
@@ -61,15 +62,35 @@ Public Class MailTests
         Assert.Single(Files("out"))
     End Sub
 
-    <Fact>
-    Public Sub ABatchListProfileSavesToTheBatchQueueWatchFolder()
+    <Theory>
+    <InlineData("POP3", 10110)>
+    <InlineData("IMAP", 10143)>
+    Public Sub ABatchListProfileSavesToTheBatchQueueWatchFolderOrKeepsTheMail(ByVal type As String, ByVal port As Integer)
         Microsoft.Win32.Registry.SetValue(Configuration & "\BatchQueue", "WatchFolder", Folder & "/watch/")
+        Directory.Delete(Folder & "/watch")
         Dim batchList = Path.Combine(Folder, "BatchList.txt")
         System.IO.File.WriteAllText(batchList, "1;2")
         Deliver("alice@test.local", "INBOX", MessageFlags.None, Mail("Batch", batchList))
-        AddProfile("SRVtype", "POP3", "Port", 10110, "FileType", "BatchList.txt")
+        AddProfile("SRVtype", type, "Port", port, "FileType", "BatchList.txt")
+        Run()
+        Assert.Equal({"Batch"}, Subjects("alice@test.local", "INBOX"))
+        Directory.CreateDirectory(Folder & "/watch")
         Run()
         Assert.Equal({"BatchList.txt"}, Files("watch"))
+    End Sub
+
+    <Theory>
+    <InlineData("POP3", 10110)>
+    <InlineData("IMAP", 10143)>
+    <InlineData("EWS", 10143)>
+    Public Sub AShortExtensionIsAnUnknownFileTypeAndTheNextMailStillRuns(ByVal type As String, ByVal port As Integer)
+        Dim gz = Path.Combine(Folder, "a.gz")
+        System.IO.File.WriteAllText(gz, "x")
+        Deliver("alice@test.local", "INBOX", MessageFlags.None, Mail("Short", gz), Mail("Invoice", invoice))
+        AddProfile("SRVtype", type, "Port", port)
+        Run()
+        Assert.Single(Files("out"))
+        Assert.Single(Files("unknown/test"))
     End Sub
 
     <Theory>
@@ -88,6 +109,7 @@ Public Class MailTests
 
     <Fact>
     Public Sub ImapMovesFromAnotherFolderOfTheSharedMailbox()
+        LoggingForemail = "1"
         Deliver("shared@test.local", "Archive", MessageFlags.None, Mail("Shared", invoice))
         AddProfile("InboxFolder", "Archive", "UseSharedMailbox", True, "SharedMailboxEmail", "shared@test.local",
                    "DelMove", True, "DeleteMoveBox", "Backup", "DownloadOption", "Attachments only")
@@ -96,6 +118,7 @@ Public Class MailTests
         Assert.Single(Files("out"))
         Assert.Empty(Subjects("shared@test.local", "Archive"))
         Assert.Equal({"Shared"}, Subjects("shared@test.local", "Backup"))
+        Assert.Empty(Trace.Listeners.OfType(Of MyListener))
     End Sub
 
     <Fact>

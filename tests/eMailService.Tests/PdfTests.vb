@@ -35,6 +35,14 @@ Public Class PdfTests
         Assert.Equal({"595x842", "595x842"}, Pages(Folder & "/out/scan_2.pdf"))
     End Sub
 
+    <Fact>
+    Public Sub TIF2PDFKeepsAnUnreadableTifAndReturnsIt()
+        System.IO.File.WriteAllText(Folder & "/out/scan.tif", "no tif")
+        Assert.Equal(Folder & "/out/scan.tif", TIF2PDF.convertTIF2PDF(Folder & "/out/scan.tif"))
+        Assert.Contains("scan.tif", Files("out"))
+        Assert.Contains("ERROR: Could not create PDF from TIF", Log())
+    End Sub
+
     ' Through an IMAP download: the body (A4 from wkhtmltopdf), a Letter and an A3 attachment
     <Theory>
     <InlineData("email only", "595x842")>

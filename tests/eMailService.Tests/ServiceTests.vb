@@ -54,6 +54,29 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub ATickDuringARunDoesNotStartAnother()
+        Dim server As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        server.Start()
+        AddProfile("SRVtype", "POP3", "Port", CType(server.LocalEndpoint, Net.IPEndPoint).Port)
+        Dim first As New Threading.Thread(AddressOf Run)
+        first.Start()
+        Using client = server.AcceptTcpClient()
+            server.Stop()
+            Run()
+        End Using
+        first.Join()
+        Assert.Contains("CheckStartOK = 0, do NOT start downloading email", Log())
+    End Sub
+
+    <Fact>
+    Public Sub AcceptSelfSignedTakesNoCertificateForAnotherHostName()
+        Dim e As New Limilabs.Client.ServerCertificateValidateEventArgs With {.Certificate = New Security.Cryptography.X509Certificates.X509Certificate(StubRun & "/selfsigned.pem"),
+            .SslPolicyErrors = Net.Security.SslPolicyErrors.RemoteCertificateChainErrors Or Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch}
+        Invoke(NewService(), "ValidateCertificate", Nothing, e)
+        Assert.False(e.IsValid)
+    End Sub
+
+    <Fact>
     Public Sub StartDownloadOpensAPasswordProtectedBatchMdb()
         Microsoft.Win32.Registry.SetValue(Configuration, "UseMDBPassword", "1")
         Microsoft.Win32.Registry.SetValue(Configuration, "MDBPassword", Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("mdb")))
