@@ -51,7 +51,7 @@ Public Class EWS
                 AllAttachments.FileStatusHeader = "Status"
                 Dim ListOfFiles As New ArrayList
 
-                If My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "BackUpeMailOnDisk", Nothing) = "1" Then
+                If My.Computer.Registry.GetValue(RegistryKey, "BackUpeMailOnDisk", Nothing) = "1" Then
                     My.Computer.FileSystem.CreateDirectory(BackUpeMailPath & emailProfileName)
                     File.WriteAllBytes(BackUpeMailPath & emailProfileName & "\" & Format(Date.Now(), "yyyyMMdd_") & MailUID & ".eml", message.MimeContent.Content)
                     WriteToLogFile("Backup email to disk")

@@ -179,7 +179,7 @@ Public Class Graph
                 AllAttachments.FileStatusHeader = "Status"
                 ' Only the value "1" turns on the backup. A failed backup is logged and the mail
                 ' is still processed.
-                If My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "BackUpeMailOnDisk", Nothing) = "1" Then 'Backup downloaded eml on disk
+                If My.Computer.Registry.GetValue(RegistryKey, "BackUpeMailOnDisk", Nothing) = "1" Then 'Backup downloaded eml on disk
                     Try
                         WriteToLogFile("Try to save EML file on disk")
                         My.Computer.FileSystem.CreateDirectory(BackUpeMailPath & emailProfileName)

@@ -45,8 +45,8 @@ Public Class Service1
         ' The runningTime.mdb db is the AutoImport Batch.mdb database
         ' Should be the same on both client and server side.
         ' Add password security for Batch.mdb and modify the connectionstring
-        If My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "UseMDBPassword", Nothing) = "1" Then
-            Dim BatchMDBpassword As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "MDBPassword", Nothing)
+        If My.Computer.Registry.GetValue(RegistryKey, "UseMDBPassword", Nothing) = "1" Then
+            Dim BatchMDBpassword As String = My.Computer.Registry.GetValue(RegistryKey, "MDBPassword", Nothing)
             ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + WorkingFolder + "\Batch.mdb;Jet OLEDB:Database Password=" & Encode_Decode.base64Decode(BatchMDBpassword)
             WriteToLogFile("Use password protected Access Database")
         Else
@@ -185,7 +185,7 @@ Public Class Service1
 
                     ' 20201014 'executed 2 times
                     'Save a copy in the backup folder
-                    If My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "BackUpeMailOnDisk", Nothing) = "1" Then
+                    If My.Computer.Registry.GetValue(RegistryKey, "BackUpeMailOnDisk", Nothing) = "1" Then
                         Dim BackupEML() As Byte = pop3.GetMessageByUID(uid)
                         My.Computer.FileSystem.CreateDirectory(BackUpeMailPath & emailProfileName)
                         Dim sFullPath1 As String = String.Format(BackUpeMailPath & emailProfileName & "\" & Format(DateTime.Now, "yyyyMMdd") & "_{0}.eml", uid)
@@ -219,7 +219,7 @@ Public Class Service1
                         For Each attachment As Limilabs.Mail.MIME.MimeData In email.Attachments
                             If eMailattachmentFile = "BatchList.txt" Or eMailattachmentFile = "BatchDelete.txt" Then '20200308 Add BatchList.txt option or batchDelete.txt
                                 WriteToLogFile("Found BatchList.txt or BatchDelete.txt, move to WatchedFolder for BatchDelete")
-                                Dim WatchFolder As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration\BatchQueue", "WatchFolder", Nothing)
+                                Dim WatchFolder As String = My.Computer.Registry.GetValue(RegistryKey & "\BatchQueue", "WatchFolder", Nothing)
                                 Try
                                     attachment.Save(WatchFolder & attachment.SafeFileName)
                                 Catch ex As Exception
@@ -404,7 +404,7 @@ keepOnServer:
 
                     ' 20201014 'executed 2 times
                     'Save a copy in the backup folder
-                    If My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "BackUpeMailOnDisk", Nothing) = "1" Then
+                    If My.Computer.Registry.GetValue(RegistryKey, "BackUpeMailOnDisk", Nothing) = "1" Then
                         Dim BackupEML() As Byte = imap.GetMessageByUID(uid)
                         My.Computer.FileSystem.CreateDirectory(BackUpeMailPath & emailProfileName)
                         Dim sFullPath1 As String = String.Format(BackUpeMailPath & emailProfileName & "\" & Format(DateTime.Now, "yyyyMMdd") & "_{0}.eml", uid)
@@ -438,7 +438,7 @@ keepOnServer:
                         For Each attachment As Limilabs.Mail.MIME.MimeData In email.Attachments
                             If eMailattachmentFile = "BatchList.txt" Or eMailattachmentFile = "BatchDelete.txt" Then '20200308 Add BatchList.txt option or batchDelete.txt
                                 WriteToLogFile("Found BatchList.txt or BatchDelete.txt, move to WatchedFolder for BatchDelete")
-                                Dim WatchFolder As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration\BatchQueue", "WatchFolder", Nothing)
+                                Dim WatchFolder As String = My.Computer.Registry.GetValue(RegistryKey & "\BatchQueue", "WatchFolder", Nothing)
                                 Try
                                     attachment.Save(WatchFolder & attachment.SafeFileName)
                                 Catch ex As Exception

@@ -33,7 +33,7 @@ Public Class GraphTests
 
     <Fact>
     Public Sub DownloadGraphMailSavesMergesBacksUpAndMovesEachMail()
-        Microsoft.Win32.Registry.SetValue(Configuration, "BackUpeMailOnDisk", "1")
+        Microsoft.Win32.Registry.SetValue(RegistryKey, "BackUpeMailOnDisk", "1")
         Dim notes = Path.Combine(Folder, "notes.txt")
         System.IO.File.WriteAllText(notes, "x")
         System.IO.File.WriteAllText(Folder & "/a.gz", "x")

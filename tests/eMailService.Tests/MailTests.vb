@@ -26,7 +26,7 @@ Public Class MailTests
 
     <Fact>
     Public Sub Pop3SavesWantedAndUnknownAttachmentsBacksUpTracesAndDeletes()
-        Microsoft.Win32.Registry.SetValue(Configuration, "BackUpeMailOnDisk", "1")
+        Microsoft.Win32.Registry.SetValue(RegistryKey, "BackUpeMailOnDisk", "1")
         LoggingForemail = "1"
         Deliver("alice@test.local", "INBOX", MessageFlags.None, Mail("Invoice", invoice, notes), Mail("Plain"))
         AddProfile("ProfileName", "pop", "SRVtype", "POP3", "Port", 10110, "DownloadOption", "Attachments only")
@@ -66,7 +66,7 @@ Public Class MailTests
     <InlineData("POP3", 10110)>
     <InlineData("IMAP", 10143)>
     Public Sub ABatchListProfileSavesToTheBatchQueueWatchFolderOrKeepsTheMail(ByVal type As String, ByVal port As Integer)
-        Microsoft.Win32.Registry.SetValue(Configuration & "\BatchQueue", "WatchFolder", Folder & "/watch/")
+        Microsoft.Win32.Registry.SetValue(RegistryKey & "\BatchQueue", "WatchFolder", Folder & "/watch/")
         Directory.Delete(Folder & "/watch")
         Dim batchList = Path.Combine(Folder, "BatchList.txt")
         System.IO.File.WriteAllText(batchList, "1;2")

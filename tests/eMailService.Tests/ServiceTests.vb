@@ -78,8 +78,8 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub StartDownloadOpensAPasswordProtectedBatchMdb()
-        Microsoft.Win32.Registry.SetValue(Configuration, "UseMDBPassword", "1")
-        Microsoft.Win32.Registry.SetValue(Configuration, "MDBPassword", Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("mdb")))
+        Microsoft.Win32.Registry.SetValue(RegistryKey, "UseMDBPassword", "1")
+        Microsoft.Win32.Registry.SetValue(RegistryKey, "MDBPassword", Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("mdb")))
         AddProfile("Enabled", False)
         Run()
         Assert.Contains("Use password protected Access Database", Log())

@@ -10,7 +10,6 @@ Public Module TestSetup
 
     Public ReadOnly StubRun As String = If(Environment.GetEnvironmentVariable("STUB_RUN"), "/tmp/emailservice-stubs")
     Public ReadOnly Data As String = AppDomain.CurrentDomain.BaseDirectory
-    Public Const Configuration As String = "HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration"
     Public Folder As String
 
     ''' <summary>Settings of a plain run: log to file, no backup, index, auto-reply or mail trace.</summary>
@@ -30,8 +29,8 @@ Public Module TestSetup
         OutgoingSMTPsrv = "localhost" : OutgoingSMTPport = "10025" : OutgoingSMTPencryption = "None" : AuthenticationYESNO = "0"
         OutgoingSMTPusername = "alice@test.local" : OutgoingSMTPpassword = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("secret"))
         OutgoingSMTPfromAddress = "alice@test.local" : ImportBetweenEmail = "0" : CheckStartOK = "1" : DelBackupFilesDateTime = Date.MinValue
-        Microsoft.Win32.Registry.SetValue(Configuration, "BackUpeMailOnDisk", "0")
-        Microsoft.Win32.Registry.SetValue(Configuration, "UseMDBPassword", "0")
+        Microsoft.Win32.Registry.SetValue(RegistryKey, "BackUpeMailOnDisk", "0")
+        Microsoft.Win32.Registry.SetValue(RegistryKey, "UseMDBPassword", "0")
         For Each user In {"alice@test.local", "sender@test.local", "shared@test.local"}
             Using client = Imap(user)
                 For Each name In {"INBOX", "Backup", "Archive"}
