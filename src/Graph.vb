@@ -98,8 +98,8 @@ Public Class Graph
                 End If
             Next
 
-        Catch gE As ServiceException
-            WriteToLogFile(gE.Message)
+        Catch ex As ServiceException
+            WriteToLogFile(ex.Message)
             Return String.Empty
         End Try
 

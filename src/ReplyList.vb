@@ -21,10 +21,10 @@ Module ReplyList
             WriteToLogFile("fill Dataset")
             myadapter.Fill(results)
             WriteToLogFile("Start getting index rows")
-            Dim indexes = results.Tables(0).Rows
-            For Each indexo As DataRow In indexes
+            Dim rows = results.Tables(0).Rows
+            For Each row As DataRow In rows
                 ' Jet's = ignores case, but this comparison follows Option Compare.
-                If indexo("Reply_email") = email Then
+                If row("Reply_email") = email Then
                     WriteToLogFile("Reply email = " & email)
                     CheckReplyList = "True"
                     Exit Function

@@ -45,16 +45,16 @@ Module SharedSubs
     Public Sub CreateMailIndexFile(ByVal FileString As String)
 
         Dim StartPos As String
-        Dim strLength As String
-        Dim strfromAddress As String
+        Dim strAfterAt As String
+        Dim strBeforeAt As String
 
         'CREAT txt files with fromAddress toAddress Subject Body like EML file if needed by other progs to use
 
         If MailIndex = "1" Then
             WriteToLogFile("MailIndex = 1, try create indexfile")
             StartPos = InStr(OutgoingSMTPtoAddress, "@")
-            strLength = Mid(OutgoingSMTPtoAddress, StartPos + 1, Len(OutgoingSMTPtoAddress))
-            strfromAddress = Left(OutgoingSMTPtoAddress, Len(OutgoingSMTPtoAddress) - (Len(OutgoingSMTPtoAddress) - StartPos + 1))
+            strAfterAt = Mid(OutgoingSMTPtoAddress, StartPos + 1, Len(OutgoingSMTPtoAddress))
+            strBeforeAt = Left(OutgoingSMTPtoAddress, Len(OutgoingSMTPtoAddress) - (Len(OutgoingSMTPtoAddress) - StartPos + 1))
 
             ' Swaps the last three characters for "txt", so "msg.eml" becomes "msg.txt". This
             ' assumes a three-letter extension.
@@ -63,7 +63,7 @@ Module SharedSubs
             Try
                 ' Writes one comma-separated line in append mode. Commas in the subject or body
                 ' are not escaped, so they add fields.
-                My.Computer.FileSystem.WriteAllText(FileString, strfromAddress & "," & strLength & "," & OutgoingSMTPtoAddress _
+                My.Computer.FileSystem.WriteAllText(FileString, strBeforeAt & "," & strAfterAt & "," & OutgoingSMTPtoAddress _
                 & "," & OutgoingSMTPsubject & "," & OutgoingSMTPbody, True)
                 WriteToLogFile("Created a index file " & FileString)
             Catch ex As Exception
@@ -116,8 +116,8 @@ Module SharedSubs
 
             WriteToLogFile("Try sending Autoreply")
 
-            Dim ListSuccessIsEmpty As Boolean
-            Dim ListFailIsEmpty As Boolean
+            Dim DoNotReplySuccess As Boolean
+            Dim DoNotReplyFailed As Boolean
 
             If SuccessMail = "1" Then
 
@@ -127,9 +127,9 @@ Module SharedSubs
 
                     ' A True result means the address is on the do-not-reply list, and no reply is
                     ' sent.
-                    ListSuccessIsEmpty = ReplyList.CheckReplyList(OutgoingSMTPtoAddress, "Success")
+                    DoNotReplySuccess = ReplyList.CheckReplyList(OutgoingSMTPtoAddress, "Success")
 
-                    If ListSuccessIsEmpty = True Then
+                    If DoNotReplySuccess = True Then
                         WriteToLogFile("email exists in the Do not Reply list, Success mail is not sent.")
                         Exit Sub
                     End If
@@ -146,9 +146,9 @@ Module SharedSubs
                 If AutoReplyFailure = True Then
                     WriteToLogFile("AutoReplyFailure = true then send failure autoreply")
 
-                    ListFailIsEmpty = ReplyList.CheckReplyList(OutgoingSMTPtoAddress, "Failed")
+                    DoNotReplyFailed = ReplyList.CheckReplyList(OutgoingSMTPtoAddress, "Failed")
 
-                    If ListFailIsEmpty = True Then
+                    If DoNotReplyFailed = True Then
                         WriteToLogFile("email exists in the Do not Reply list, Failed mail is not sent.")
                         Exit Sub
                     End If
@@ -237,14 +237,14 @@ Module SharedSubs
         Try
             WriteToLogFile("Try sending Autoreply with template")
 
-            Dim ListIsEmptyFail As Boolean
+            Dim DoNotReplyFailed As Boolean
 
             If AutoReplyFailure = True Then
                 WriteToLogFile("AutoReplyFailure = true then send failure autoreply")
 
-                ListIsEmptyFail = ReplyList.CheckReplyList(OutgoingSMTPtoAddress, "Failed")
+                DoNotReplyFailed = ReplyList.CheckReplyList(OutgoingSMTPtoAddress, "Failed")
 
-                If ListIsEmptyFail = True Then
+                If DoNotReplyFailed = True Then
                     WriteToLogFile("email exists in the Do not Reply list, do not send mail.")
                     Exit Sub
                 End If

@@ -43,10 +43,10 @@ Module TMPmove_merge
 
             Try
 
-                Dim MergeFileName2 As String = myGUID() & "Merged.pdf"
-                MergePDF.MergeFiles(eMailAttachmentPath & "TMP\" & MergeFileName2, myArray)
-                WriteToLogFile("Try moving file " & MergeFileName2 & " from TMP folder")
-                My.Computer.FileSystem.MoveFile(eMailAttachmentPath & "TMP\" & MergeFileName2, eMailAttachmentPath & MergeFileName2)
+                Dim MergeFileName As String = myGUID() & "Merged.pdf"
+                MergePDF.MergeFiles(eMailAttachmentPath & "TMP\" & MergeFileName, myArray)
+                WriteToLogFile("Try moving file " & MergeFileName & " from TMP folder")
+                My.Computer.FileSystem.MoveFile(eMailAttachmentPath & "TMP\" & MergeFileName, eMailAttachmentPath & MergeFileName)
                 My.Computer.FileSystem.DeleteDirectory(eMailAttachmentPath & "TMP\", FileIO.DeleteDirectoryOption.DeleteAllContents)
             Catch ex As Exception
                 WriteToLogFile(ex.Message & "TMPmove_merge.VB")
@@ -67,10 +67,10 @@ Module TMPmove_merge
                         tmpMergeAtt = New String() {CStr(itemName), eMailAttachmentPath & "TMP\" & MailUID & "_BODY.pdf"}
                     End If
                     ' A new GUID for each file keeps the outputs from overwriting each other.
-                    Dim MergeFileName2 As String = myGUID() & "Merged.pdf"
-                    MergePDF.MergeFiles(eMailAttachmentPath & "TMP\" & MergeFileName2, tmpMergeAtt)
-                    WriteToLogFile("Try moving file " & MergeFileName2 & " from TMP folder")
-                    My.Computer.FileSystem.MoveFile(eMailAttachmentPath & "TMP\" & MergeFileName2, eMailAttachmentPath & MergeFileName2)
+                    Dim MergeFileName As String = myGUID() & "Merged.pdf"
+                    MergePDF.MergeFiles(eMailAttachmentPath & "TMP\" & MergeFileName, tmpMergeAtt)
+                    WriteToLogFile("Try moving file " & MergeFileName & " from TMP folder")
+                    My.Computer.FileSystem.MoveFile(eMailAttachmentPath & "TMP\" & MergeFileName, eMailAttachmentPath & MergeFileName)
                 Next
 
                 ' TMP is deleted only after every pair succeeds. A failure skips the remaining

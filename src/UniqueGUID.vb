@@ -2,21 +2,21 @@ Module UniqueGUID
     Function myGUID() As String
 
         Dim StartPos As String
-        Dim strLength As String
-        Dim strfromAddress As String
+        Dim strAfterAt As String
+        Dim strBeforeAt As String
         Dim NewGUID As String
 
         StartPos = InStr(OutgoingSMTPtoAddress, "@")
-        strLength = Mid(OutgoingSMTPtoAddress, StartPos + 1, Len(OutgoingSMTPtoAddress))
-        strfromAddress = Left(OutgoingSMTPtoAddress, Len(OutgoingSMTPtoAddress) - (Len(OutgoingSMTPtoAddress) - StartPos + 1))
+        strAfterAt = Mid(OutgoingSMTPtoAddress, StartPos + 1, Len(OutgoingSMTPtoAddress))
+        strBeforeAt = Left(OutgoingSMTPtoAddress, Len(OutgoingSMTPtoAddress) - (Len(OutgoingSMTPtoAddress) - StartPos + 1))
 
         Try
             If emailFileName = "{All After @}" Then
                 ' Each name ends with the current minute (0-59) and the first 5 characters of a
                 ' new Guid. This reduces clashes but does not prevent them.
-                NewGUID = strLength & DelChar & Now.Minute & Left(Guid.NewGuid.ToString, 5)
+                NewGUID = strAfterAt & DelChar & Now.Minute & Left(Guid.NewGuid.ToString, 5)
             ElseIf emailFileName = "{All Before @}" Then
-                NewGUID = strfromAddress & DelChar & Now.Minute & Left(Guid.NewGuid.ToString, 5)
+                NewGUID = strBeforeAt & DelChar & Now.Minute & Left(Guid.NewGuid.ToString, 5)
             ElseIf emailFileName = "{Email Subject}" Then
                 WriteToLogFile("{Email Subject} = " & OutgoingSMTPsubject)
                 NewGUID = OutgoingSMTPsubject & DelChar & Now.Minute & Left(Guid.NewGuid.ToString, 5)
@@ -24,8 +24,8 @@ Module UniqueGUID
                 WriteToLogFile("{Full email address} = " & OutgoingSMTPtoAddress)
                 NewGUID = OutgoingSMTPtoAddress & DelChar & Now.Minute & Left(Guid.NewGuid.ToString, 5)
             ElseIf emailFileName = "{All Before @}#{All After @}" Then
-                WriteToLogFile("{All Before @}#{All After @} = " & strfromAddress & DelChar & strLength)
-                NewGUID = strfromAddress & DelChar & strLength & DelChar & Now.Minute & Left(Guid.NewGuid.ToString, 5)
+                WriteToLogFile("{All Before @}#{All After @} = " & strBeforeAt & DelChar & strAfterAt)
+                NewGUID = strBeforeAt & DelChar & strAfterAt & DelChar & Now.Minute & Left(Guid.NewGuid.ToString, 5)
             Else
                 ' Any unknown emailFileName setting falls back to the minute plus the Guid
                 ' fragment alone.
