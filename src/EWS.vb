@@ -80,7 +80,7 @@ Public Class EWS
                             My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
                             FileDestination = eMailAttachmentPath & "TMP\" & UniqueGUID.myGUID() & Graph.RemoveUnwantedChar(attachment.Name)
                             File.WriteAllBytes(FileDestination, attachment.Content)
-                            If FileDestination.Contains(UCase(".TIF")) Then
+                            If FileDestination.Contains(".TIF") Then
                                 WriteToLogFile("Try to convert TIF to PDF")
                                 FileDestination = TIF2PDF.convertTIF2PDF(FileDestination)
                             End If

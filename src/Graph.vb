@@ -34,14 +34,13 @@ Public Class Graph
 
     Private Shared Function GetAuthenticatedGraphClient(ByVal app As IConfidentialClientApplication, ByVal scopes As String()) As GraphServiceClient
 
-        Dim client As GraphServiceClient = New GraphServiceClient("https://graph.microsoft.com/V1.0/", New DelegateAuthenticationProvider(
+        Return New GraphServiceClient("https://graph.microsoft.com/V1.0/", New DelegateAuthenticationProvider(
             Async Function(requestMessage)
                 ' This runs before every Graph request. MSAL serves the token from the app's cache
                 ' until it nears expiry.
                 Dim authResult As AuthenticationResult = Await app.AcquireTokenForClient(scopes).ExecuteAsync()
                 requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", authResult.AccessToken)
             End Function))
-        Return client
     End Function
 
     Shared Function AcquireToken3() As Object
@@ -94,7 +93,6 @@ Public Class Graph
             For Each folder In folders
                 If folder.DisplayName = FolderName Then
                     Return folder.Id
-                    Exit For
                 End If
             Next
 
@@ -133,23 +131,21 @@ Public Class Graph
                 Dim ListOfFiles As New ArrayList
                 ' "Unseen" skips read mail and "Seen" skips unread mail. Any other filter value
                 ' lets every mail through. A skipped mail is left in the folder as it is.
-                If [eMailfilter] = "Unseen" Then
-                    Dim isReadMail = message.IsRead
-                    If Not isReadMail Then
+                If eMailfilter = "Unseen" Then
+                    If Not message.IsRead Then
                     Else
                         WriteToLogFile("Skip email, status is not: Unseen")
                         Continue For
                     End If
 
-                ElseIf [eMailfilter] = "Seen" Then
-                    Dim isSeenMail = message.IsRead
-                    If isSeenMail Then
+                ElseIf eMailfilter = "Seen" Then
+                    If message.IsRead Then
                     Else
                         WriteToLogFile("Skip email, status is not: Seen")
                         Continue For
                     End If
 
-                ElseIf [eMailfilter] = "Flagged" Then
+                ElseIf eMailfilter = "Flagged" Then
 
                 Else
 
@@ -231,11 +227,11 @@ Public Class Graph
                             FileDestination = eMailAttachmentPath & "TMP\" & UniqueGUID.myGUID() & RemoveUnwantedChar(attachment.Name)
                             My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
                             ' DirectCast throws for any attachment that is not a FileAttachment.
-                            IO.File.WriteAllBytes(FileDestination, (DirectCast(attachment, FileAttachment)).ContentBytes)
+                            IO.File.WriteAllBytes(FileDestination, DirectCast(attachment, FileAttachment).ContentBytes)
 
                             ' This check is case-sensitive, so only an uppercase ".TIF" in the
                             ' name is converted, once the file is saved.
-                            If FileDestination.Contains(UCase(".TIF")) Then
+                            If FileDestination.Contains(".TIF") Then
                                 WriteToLogFile("Try to convert TIF to PDF")
                                 FileDestination = TIF2PDF.convertTIF2PDF(FileDestination)
                             End If
@@ -243,7 +239,7 @@ Public Class Graph
                         End If
                         SuccessMail = "1" 'At least one file download & move succeed so make sure a row will be written
                         WriteToLogFile("Save correct attachment file to " & FileDestination)
-                        If DownloadOption = "Attachments only" Then IO.File.WriteAllBytes(FileDestination, (DirectCast(attachment, FileAttachment)).ContentBytes)
+                        If DownloadOption = "Attachments only" Then IO.File.WriteAllBytes(FileDestination, DirectCast(attachment, FileAttachment).ContentBytes)
                         CreateMailIndexFile(FileDestination)
                         WriteToLogFile("Add files to list of OK attachments")
                         AllAttachments.Items.Add(New AttachmentItem(attachment.Name, AttachmentFileStatusOK))
@@ -251,7 +247,7 @@ Public Class Graph
                         If SaveUnknownAttachment = "1" Then
                             WriteToLogFile("Save wrong filetype to " & SaveUnknownAttachmentPath & emailProfileName & "\" & UniqueGUID.myGUID() & RemoveUnwantedChar(attachment.Name))
                             My.Computer.FileSystem.CreateDirectory(SaveUnknownAttachmentPath & emailProfileName)
-                            IO.File.WriteAllBytes(SaveUnknownAttachmentPath & emailProfileName & "\" & UniqueGUID.myGUID() & RemoveUnwantedChar(attachment.Name), (DirectCast(attachment, FileAttachment)).ContentBytes)
+                            IO.File.WriteAllBytes(SaveUnknownAttachmentPath & emailProfileName & "\" & UniqueGUID.myGUID() & RemoveUnwantedChar(attachment.Name), DirectCast(attachment, FileAttachment).ContentBytes)
                         End If
                         WriteToLogFile("Try add " & attachment.Name & " to NG attachments")
                         AllAttachments.Items.Add(New AttachmentItem(attachment.Name, AttachmentFileStatusNG))
@@ -280,9 +276,7 @@ NextMail:
             }).Wait()
 
                 Try
-                    ' If emailDeleteMove is not convertible to Boolean, the error is caught below
-                    ' and the mail is neither moved nor deleted.
-                    If CBool(emailDeleteMove) Then
+                    If emailDeleteMove Then
                         WriteToLogFile("Move email to other folder: " & emailDeleteMoveBox)
                         GraphServiceClient.Users(SharedMailboxEmail).Messages(message.Id).Move(ToFolderID).Request().PostAsync().Wait()
                     Else

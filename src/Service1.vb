@@ -457,7 +457,7 @@ keepOnServer:
                                         My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
                                         sFilename = eMailAttachmentPath & "TMP\" & UniqueGUID.myGUID & attachment.SafeFileName
                                         attachment.Save(sFilename)
-                                        If sFilename.Contains(UCase(".TIF")) Then
+                                        If sFilename.Contains(".TIF") Then
                                             WriteToLogFile("Try to convert TIF to PDF")
                                             sFilename = TIF2PDF.convertTIF2PDF(sFilename)
                                         End If
@@ -561,8 +561,6 @@ keepOnServer:
 
     'allow self-signed certificates
     Private Sub ValidateCertificate(ByVal sender As Object, ByVal e As ServerCertificateValidateEventArgs)
-        Dim s As String = e.Certificate.Subject
-
         If (e.SslPolicyErrors And Not SslPolicyErrors.RemoteCertificateChainErrors) = 0 Then
             e.IsValid = True
         Else

@@ -44,7 +44,7 @@ Module SharedSubs
 
     Public Sub CreateMailIndexFile(ByVal FileString As String)
 
-        Dim StartPos As String
+        Dim StartPos As Integer
         Dim strAfterAt As String
         Dim strBeforeAt As String
 

@@ -1,7 +1,7 @@
 Module UniqueGUID
     Function myGUID() As String
 
-        Dim StartPos As String
+        Dim StartPos As Integer
         Dim strAfterAt As String
         Dim strBeforeAt As String
         Dim NewGUID As String
