@@ -20,8 +20,7 @@ Public Class Graph
         Dim clientId As String = Globals.eMailUsername
         Dim clientSecret As String = Globals.eMailPassword
 
-        Dim server As String = Globals.eMailServer
-        Dim authority As String = String.Format(Globals.GraphAuthorityFormat, server)
+        Dim authority As String = String.Format(Globals.GraphAuthorityFormat, Globals.eMailServer)
 
         Dim confidentialClientApplication = ConfidentialClientApplicationBuilder.Create(clientId).WithClientSecret(clientSecret).WithAuthority(New Uri(authority), True).Build()
         ' The .default scope asks for the permissions already granted to the app, which is what
@@ -253,9 +252,6 @@ Public Class Graph
                         AllAttachments.Items.Add(New AttachmentItem(attachment.Name, AttachmentFileStatusNG))
 
                     End If
-                    If attachment.GetType() Is GetType(FileAttachment) Then
-
-                    End If
                     WriteToLogFile("Get next attachment")
                 Next
 
@@ -267,7 +263,6 @@ Public Class Graph
                     If DownloadOption = "email and attachments in one file (email last page)" Then ListOfFiles.Insert(ListOfFiles.Count, eMailAttachmentPath & "TMP\" & MailUID & "_BODY.pdf")
                     TMPmove_merge.MoveMerge(DownloadOption, ListOfFiles.ToArray(GetType(String)))
                 End If
-NextMail:
                 WriteToLogFile("Set email to 'IsRead'")
                 ' The mail is marked read before the move or delete. If the move or delete then
                 ' fails, the mail stays in the folder as read.
